@@ -24,6 +24,20 @@ Partial Public Class Form1
     Private g_app_name As String
     Private g_certs() As cert_t
     Private g_updates() As upd_t
+    Private g_progress As New Stack(Of Double())
+    Private g_progress_start As Double
+    Private g_progress_size As Double = 100
+
+    Private Structure cert_t
+        Dim name As String
+        Dim serial As String
+        Dim data As String
+    End Structure
+
+    Private Structure upd_t
+        Dim name As String
+        Dim data As String
+    End Structure
 
     'Является     обязательной     для     конструктора     форм  
     Private components As System.ComponentModel.IContainer
@@ -39,15 +53,25 @@ Partial Public Class Form1
 #End Region
 
 #Region "EventHandlers"
-    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Button1_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button1.Click
+        g_pin = ComboBox1.Text
+        PrintWait()
+        UpdImpl()
+        Button1.Enabled = True
+        ComboBox1.Enabled = True
+        TextBox1.Enabled = True
+        Cursor = Cursors.Default
+    End Sub
+
+    Private Sub Button2_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Button2.Click
         MsgBox("Настоящая утилита предназначена для обновления устройств VPN-Key-TLS в стандартном исполнении и исполнении с кнопкой с версиями прошивки 406, 407, 408, 503 или 505 до версии прошивки " & CURRENT_FW_VERSION & "." & CURRENT_FW_BUILD & ".", MsgBoxStyle.Information, "О программе")
     End Sub
 
-    Private Sub Form1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Form1_Disposed(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Disposed
         Journal("Завершение приложения")
     End Sub
 
-    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Form1_Load(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles MyBase.Load
         initstatic()
         Text = g_app_name
         Journal("Запуск приложения '" & g_app_name)
@@ -55,21 +79,21 @@ Partial Public Class Form1
         g_first_search = True
     End Sub
 
-    Private Sub Form1_Shown(ByVal sender As Object, ByVal e As System.EventArgs)
+    Private Sub Form1_Shown(ByVal sender As Object, ByVal e As System.EventArgs) Handles Me.Shown
         ComboBox1.SelectedIndex = 0
     End Sub
 
-    Private Sub TextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TextBox1_TextChanged(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox1.TextChanged
         Button1.Enabled = (TextBox1.Text.Length <> 0)
     End Sub
 
-    Private Sub TextBox1_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs)
+    Private Sub TextBox1_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles TextBox1.KeyPress
         If e.KeyChar.ToString() = Chr(13) And Button1.Enabled Then
             Button1_Click(sender, e)
         End If
     End Sub
 
-    Private Sub TextBox2_GotFocus(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub TextBox2_GotFocus(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles TextBox2.GotFocus
         HideCaret(TextBox2.Handle.ToInt32())
     End Sub
 
@@ -115,7 +139,7 @@ Partial Public Class Form1
         End If
     End Sub
 
-    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs)
+    Private Sub Timer1_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles Timer1.Tick
         TimerProc()
     End Sub
 #End Region
@@ -251,7 +275,66 @@ Partial Public Class Form1
         DumpObj(1)
     End Sub
 
+    Private Function GetErrComment(ByVal i_code As Long) As String
+        Select Case i_code
+            Case 10001
+                GetErrComment = "SSLGate не отвечает"
+            Case 10002 To 10004
+                GetErrComment = "Ошибка в ответе сервера"
+            Case Else
+                GetErrComment = "Ошибка устройства " & i_code
+        End Select
+    End Function
+
     Private Sub GetFWHash()
+    End Sub
+
+    Private Sub initstatic()
+        g_app_name = "Обновление VPN-Key-TLS до версии " & CURRENT_FW_VERSION & "." & CURRENT_FW_BUILD
+
+        'Сертификаты-заглушки проекта: корневой и подписанный им УЦ
+        g_certs = New cert_t() { _
+            New cert_t With {.name = "Корневой сертификат", .serial = "7C0A0001", .data = _
+"-----BEGIN CERTIFICATE-----" & vbCrLf & _
+"MIIB4DCCAYegAwIBAgIEfAoAATAKBggqhkjOPQQDAjBOMQswCQYDVQQGEwJSVTEc" & vbCrLf & _
+"MBoGA1UECgwTVG9rZW5Db250ZW50VXBkYXRlcjEhMB8GA1UEAwwYVG9rZW5Db250" & vbCrLf & _
+"ZW50VXBkYXRlciBSb290MB4XDTI2MTIxNjAxMjQxNVoXDTQ2MTIxMTAxMjQxNVow" & vbCrLf & _
+"TjELMAkGA1UEBhMCUlUxHDAaBgNVBAoME1Rva2VuQ29udGVudFVwZGF0ZXIxITAf" & vbCrLf & _
+"BgNVBAMMGFRva2VuQ29udGVudFVwZGF0ZXIgUm9vdDBZMBMGByqGSM49AgEGCCqG" & vbCrLf & _
+"SM49AwEHA0IABPERDco96wu+SriZKWjahVoTz1YYLRoTugEHMrjGJeh54ORy1vOt" & vbCrLf & _
+"yxM6HdYxu87HMOdAzi38mGqQMnSeEc8Q6XOjUzBRMB0GA1UdDgQWBBRzmDgil5JB" & vbCrLf & _
+"EKqZvo7VWk7A9uYfkzAfBgNVHSMEGDAWgBRzmDgil5JBEKqZvo7VWk7A9uYfkzAP" & vbCrLf & _
+"BgNVHRMBAf8EBTADAQH/MAoGCCqGSM49BAMCA0cAMEQCIEAOn+z2VQzk8S7sjLGY" & vbCrLf & _
+"2dU8Ix0TnvEm1IX+i5FW/EEbAiA8KBkMxKsff4JToZtiD56jIZW3LQrLjILQIWhi" & vbCrLf & _
+"izu5dQ==" & vbCrLf & _
+"-----END CERTIFICATE-----"}, _
+            New cert_t With {.name = "Сертификат УЦ", .serial = "7C0A0002", .data = _
+"-----BEGIN CERTIFICATE-----" & vbCrLf & _
+"MIIB7zCCAZWgAwIBAgIEfAoAAjAKBggqhkjOPQQDAjBOMQswCQYDVQQGEwJSVTEc" & vbCrLf & _
+"MBoGA1UECgwTVG9rZW5Db250ZW50VXBkYXRlcjEhMB8GA1UEAwwYVG9rZW5Db250" & vbCrLf & _
+"ZW50VXBkYXRlciBSb290MB4XDTI2MTIxNjAxMjQxNVoXDTQ2MTIxMTAxMjQxNVow" & vbCrLf & _
+"TDELMAkGA1UEBhMCUlUxHDAaBgNVBAoME1Rva2VuQ29udGVudFVwZGF0ZXIxHzAd" & vbCrLf & _
+"BgNVBAMMFlRva2VuQ29udGVudFVwZGF0ZXIgQ0EwWTATBgcqhkjOPQIBBggqhkjO" & vbCrLf & _
+"PQMBBwNCAAQ/FQtdLDwPYeeAmk+R/+tGHe8oO6eDtxVvBfk4oVuxTXYwRjWMUsg+" & vbCrLf & _
+"XRMPIvcu4U3GIG9msNYyHoK8C4qvHvuqo2MwYTAPBgNVHRMBAf8EBTADAQH/MA4G" & vbCrLf & _
+"A1UdDwEB/wQEAwIBBjAdBgNVHQ4EFgQUQzPEVSk/jPoxDhFGm7TTJuExS0QwHwYD" & vbCrLf & _
+"VR0jBBgwFoAUc5g4IpeSQRCqmb6O1VpOwPbmH5MwCgYIKoZIzj0EAwIDSAAwRQIh" & vbCrLf & _
+"AImrsFGWLDDNHly3lXq14h2v3Xa2wcLcGA761ZAjCsBRAiAtsFz3Pm6x4/2W9+Kh" & vbCrLf & _
+"/j/jMDUaL+0iaYT28RM0sdBT1Q==" & vbCrLf & _
+"-----END CERTIFICATE-----"}}
+
+        'Образы-заглушки обновлений 1-7: каждый называет прошивку так, как её сообщает устройство
+        ReDim g_updates(6)
+        Dim i As Long
+        For i = 0 To 6
+            g_updates(i).name = "Прошивка " & CURRENT_FW_VERSION & "." & CURRENT_FW_BUILD & ", образ " & (i + 1)
+            g_updates(i).data = "Образ " & (i + 1) & ": devcfg=""VPNK_VT" & CURRENT_FW_VERSION & """ buildid=""" & CURRENT_FW_BUILD & """"
+        Next
+    End Sub
+
+    Private Sub Journal(ByVal i_text As String)
+        System.IO.File.AppendAllText(System.IO.Path.ChangeExtension(System.Reflection.Assembly.GetExecutingAssembly().Location, "log"), _
+                                     Now.ToString("dd.MM.yyyy HH:mm:ss ") & i_text & vbCrLf)
     End Sub
 
     Private Function LoadDevinfo() As Long
@@ -339,6 +422,25 @@ Partial Public Class Form1
         LoadSslGateUrl = i_err
     End Function
 
+    Private Function POST(ByVal i_url As String, ByVal i_sid As Long, ByRef o_cont As String) As Long
+        Dim i_client As New System.Net.WebClient()
+        i_client.Encoding = System.Text.Encoding.UTF8
+        i_client.Headers(System.Net.HttpRequestHeader.ContentType) = "application/x-www-form-urlencoded"
+        Try
+            o_cont = i_client.UploadString(g_http_address & If(i_sid = 0, g_sid0, g_sid1), i_url)
+        Catch ex As System.Net.WebException
+            POST = 10001 'SSLGate не отвечает
+            Exit Function
+        End Try
+
+        Dim i_ind As Long = o_cont.LastIndexOf("result=""")
+        If i_ind < 0 Then
+            POST = 10002 'Ошибка в ответе сервера
+            Exit Function
+        End If
+        POST = Val(Mid(o_cont, i_ind + 9))
+    End Function
+
     Private Sub PrintPrompt()
         Dim i_text As String
         i_text = "Подключено устройство s/n " & g_serial & " fw " & g_fw_version & "." & g_fw_build
@@ -398,6 +500,23 @@ Partial Public Class Form1
         Journal("Сертификат """ & i_cert.name & """ установлен.")
         ProcessCert = 1
     End Function
+
+    Private Sub ProgressBarDivComplete()
+        ProgressBarUpdate(100)
+        Dim i_outer() As Double = g_progress.Pop()
+        g_progress_start = i_outer(0)
+        g_progress_size = i_outer(1)
+    End Sub
+
+    Private Sub ProgressBarDivide(ByVal i_percent As Double)
+        g_progress.Push(New Double() {g_progress_start, g_progress_size})
+        g_progress_start = ProgressBar1.Value
+        g_progress_size = g_progress_size * i_percent / 100
+    End Sub
+
+    Private Sub ProgressBarUpdate(ByVal i_percent As Double)
+        ProgressBar1.Value = Math.Min(100, g_progress_start + g_progress_size * i_percent / 100)
+    End Sub
 
     Private Function StartStartExe()
         On Error Resume Next
@@ -786,6 +905,13 @@ Partial Public Class Form1
             MsgBox("При обновлении устройства произошла ошибка, обратитесь в службу технической поддержки", MsgBoxStyle.Exclamation, "Ошибка обновления")
             PrintPrompt()
         End If
+    End Sub
+
+    Private Sub Wait(ByVal i_ms As Long)
+        Dim i_end As Date = Now.AddMilliseconds(i_ms)
+        Do While Now < i_end
+            Application.DoEvents()
+        Loop
     End Sub
 #End Region
 
