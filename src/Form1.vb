@@ -160,7 +160,7 @@ Partial Public Class Form1
     Private Function CmdLogin() As Long
         Dim i_url As String = "id=LOGIN&user=" & g_pin
         If TextBox1.Text <> "" Then
-            i_url &= "&pin=" & TextBox1.Text
+            i_url &= "&pin=" & HttpUtility.UrlEncode(TextBox1.Text)
         End If
 
         Dim o_cont As String = ""
@@ -402,7 +402,7 @@ Partial Public Class Form1
         End If
 
         If lines.Count <= 1 Then
-            LoadSslGateUrl = i_err
+            LoadSslGateUrl = -1 'Ошибка в sslgate.url
             Exit Function
         End If
 
@@ -529,6 +529,7 @@ Partial Public Class Form1
         Shell(i_path, AppWinStyle.MinimizedFocus, False)
         Dim i_err As Long = Err.Number
         If (i_err) Then
+            Err.Clear()
             Shell(g_sslgate_path + "tlsapp.exe /silent", AppWinStyle.MinimizedFocus, False)
             i_err = Err.Number
         End If
@@ -725,7 +726,7 @@ Partial Public Class Form1
 
         Dim tmp As String
         tmp = " "
-        Do While l < j
+        Do While l <= j
             tmp = Mid(g_updates(i).data, l, i_part_len)
             l += Len(tmp)
             tmp = HttpUtility.UrlEncode(tmp)

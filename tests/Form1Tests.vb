@@ -79,7 +79,16 @@ Public Class Form1Tests
     <Fact>
     Sub UpdatesATDeviceAt406WithImage1()
         Using s As New Session("cpu=T", "version=406", "button=0")
-            s.Run(s.Update(PIN))
+            ' Image 1 one character longer than a whole block (&H800): the device reads its firmware off the last characters.
+            Dim i_update = s.Update(PIN)
+            s.Run(Function(f)
+                      Dim i_images As Array = GetType(Form1).GetField("g_updates", Reflection.BindingFlags.NonPublic Or Reflection.BindingFlags.Instance).GetValue(f)
+                      Dim i_image As ValueType = i_images.GetValue(0)
+                      Dim i_data As Reflection.FieldInfo = i_image.GetType().GetField("data")
+                      i_data.SetValue(i_image, CStr(i_data.GetValue(i_image)).PadLeft(&H801))
+                      i_images.SetValue(i_image, 0)
+                      Return i_update(f)
+                  End Function)
             Assert.StartsWith("Ок: Обновление устройства завершено.", s.Messages.Single())
             Assert.Contains("Обновление прошивки на ""Прошивка 505.23, образ 1""", s.Journal)
             Assert.DoesNotContain("миграционную", s.Journal)
