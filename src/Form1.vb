@@ -695,7 +695,7 @@ Partial Public Class Form1
 
     Private Function UpdateFW(ByVal i_ind As Long, ByVal i_additional_time_required As Boolean, ByVal i_part_len As Long) As Long
         Dim i_url As String
-        Dim o_url As String
+        Dim o_cont As String
         Dim i_result As Long
 
         Dim i As Long
@@ -706,8 +706,8 @@ Partial Public Class Form1
         Application.DoEvents()
 
         i_url = "id=INIT_UPD_ID"
-        o_url = ""
-        i_result = POST(i_url, 1, o_url)
+        o_cont = ""
+        i_result = POST(i_url, 1, o_cont)
 
         If (i_result <> 1) Then
             Journal("Ошибка инициализации обновления прошивки : " + GetErrComment(i_result))
@@ -715,33 +715,32 @@ Partial Public Class Form1
             Exit Function
         End If
 
-        Dim j As Long
-        j = Len(g_updates(i).data)
+        Dim i_len As Long
+        i_len = Len(g_updates(i).data)
 
-        Dim k As Long
+        Dim i_blocknum As Long
 
-        k = 1
-        Dim l As Long
-        l = 1
+        i_blocknum = 1
+        Dim i_pos As Long
+        i_pos = 1
 
-        Dim tmp As String
-        tmp = " "
-        Do While l <= j
-            tmp = Mid(g_updates(i).data, l, i_part_len)
-            l += Len(tmp)
-            tmp = HttpUtility.UrlEncode(tmp)
-            i_url = "id=SET_UPD_D_ID&blocknum=" & k & "&data=" & tmp
-            i_result = POST(i_url, 1, o_url)
+        Dim i_part As String
+        Do While i_pos <= i_len
+            i_part = Mid(g_updates(i).data, i_pos, i_part_len)
+            i_pos += Len(i_part)
+            i_part = HttpUtility.UrlEncode(i_part)
+            i_url = "id=SET_UPD_D_ID&blocknum=" & i_blocknum & "&data=" & i_part
+            i_result = POST(i_url, 1, o_cont)
 
             If i_result <> 1 And i_result <> 793 Then
-                Journal(("Ошибка загрузки " & k & "-го блока прошивки : ") + GetErrComment(i_result))
+                Journal(("Ошибка загрузки " & i_blocknum & "-го блока прошивки : ") + GetErrComment(i_result))
                 UpdateFW = i_result
                 Exit Function
             End If
 
-            k += 1
+            i_blocknum += 1
 
-            ProgressBarUpdate(l * 50 / j)
+            ProgressBarUpdate(i_pos * 50 / i_len)
 
             Application.DoEvents()
         Loop
@@ -749,7 +748,7 @@ Partial Public Class Form1
         g_first_search = False
 
         i_url = "id=FIN_UPD_ID"
-        i_result = POST(i_url, 1, o_url)
+        i_result = POST(i_url, 1, o_cont)
 
         If i_result <> 1 And i_result <> 10001 And i_result <> 793 And i_result <> 0 Then
             g_first_search = True
@@ -782,10 +781,10 @@ Partial Public Class Form1
         Do
             Application.DoEvents()
             cur_time = Now().ToBinary()
-            Dim tmp2 As Long
-            tmp2 = 50 * (cur_time - start_time) / (wait_time * 10000000)
-            If tmp2 <= 50 Then
-                ProgressBarUpdate(50 + tmp2)
+            Dim i_wait_percent As Long
+            i_wait_percent = 50 * (cur_time - start_time) / (wait_time * 10000000)
+            If i_wait_percent <= 50 Then
+                ProgressBarUpdate(50 + i_wait_percent)
             Else
                 If Not rebootInProgress Then
                     rebootInProgress = True
