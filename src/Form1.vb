@@ -88,7 +88,7 @@ Partial Public Class Form1
     End Sub
 
     Private Sub TextBox1_KeyPress(ByVal sender As Object, ByVal e As System.Windows.Forms.KeyPressEventArgs) Handles TextBox1.KeyPress
-        If e.KeyChar.ToString() = Chr(13) And Button1.Enabled Then
+        If e.KeyChar = ControlChars.Cr And Button1.Enabled Then
             Button1_Click(sender, e)
         End If
     End Sub
@@ -108,7 +108,7 @@ Partial Public Class Form1
                     If LoadDevinfo() = 1 Then
                         i_drive = 0
                     Else
-                        If CLng(StartStartExe()) = 1 Then
+                        If StartStartExe() = 1 Then
                             i_drive = 0
                         End If
                     End If
@@ -518,11 +518,11 @@ Partial Public Class Form1
         ProgressBar1.Value = Math.Min(100, g_progress_start + g_progress_size * i_percent / 100)
     End Sub
 
-    Private Function StartStartExe()
+    Private Function StartStartExe() As Long
         On Error Resume Next
         Dim oldPath As String
         oldPath = CurDir()
-        ChDrive(Mid(g_sslgate_path, 1))
+        ChDrive(g_sslgate_path)
 
         Dim i_path As String
         i_path = g_sslgate_path + "start.exe /silent"
@@ -534,7 +534,7 @@ Partial Public Class Form1
             i_err = Err.Number
         End If
 
-        ChDrive(Mid(oldPath, 1))
+        ChDrive(oldPath)
         ChDir(oldPath)
         On Error GoTo 0
 
@@ -782,7 +782,7 @@ Partial Public Class Form1
             Application.DoEvents()
             cur_time = Now().ToBinary()
             Dim i_wait_percent As Long
-            i_wait_percent = 50 * (cur_time - start_time) / (wait_time * 10000000)
+            i_wait_percent = 50 * (cur_time - start_time) / (wait_time * TimeSpan.TicksPerSecond)
             If i_wait_percent <= 50 Then
                 ProgressBarUpdate(50 + i_wait_percent)
             Else
