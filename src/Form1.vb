@@ -166,7 +166,7 @@ Partial Public Class Form1
         Dim o_cont As String = ""
         Dim i_result As Long = POST(i_url, 0, o_cont)
         If (i_result <> 1) Then
-            Journal(("Авторизация учётной записи """ & g_pin & """ : ") + GetErrComment(i_result))
+            Journal("Авторизация учётной записи """ & g_pin & """ : " & GetErrComment(i_result))
             CmdLogin = i_result
             Exit Function
         End If
@@ -468,7 +468,7 @@ Partial Public Class Form1
         ProgressBarUpdate(50)
 
         If i_result <> 1 Then
-            Journal(("Ошибка при поиске сертификата """ & i_cert.name & """ : ") + GetErrComment(i_result))
+            Journal("Ошибка при поиске сертификата """ & i_cert.name & """ : " & GetErrComment(i_result))
             ProcessCert = i_result
             Exit Function
         End If
@@ -492,7 +492,7 @@ Partial Public Class Form1
         ProgressBarUpdate(100)
 
         If (i_result <> 1) Then
-            Journal(("Ошибка при установке сертификата """ & i_cert.name & """ : ") + GetErrComment(i_result))
+            Journal("Ошибка при установке сертификата """ & i_cert.name & """ : " & GetErrComment(i_result))
             ProcessCert = i_result
             Exit Function
         End If
@@ -733,7 +733,7 @@ Partial Public Class Form1
             i_result = POST(i_url, 1, o_cont)
 
             If i_result <> 1 And i_result <> 793 Then
-                Journal(("Ошибка загрузки " & i_blocknum & "-го блока прошивки : ") + GetErrComment(i_result))
+                Journal("Ошибка загрузки " & i_blocknum & "-го блока прошивки : " & GetErrComment(i_result))
                 UpdateFW = i_result
                 Exit Function
             End If
@@ -799,7 +799,7 @@ Partial Public Class Form1
         i_result = CmdLogin()
 
         If i_result <> 1 Then
-            MsgBox(("Ошибка авторизации на устройстве: " & vbCrLf & """") + GetErrComment(i_result) + """"c, MsgBoxStyle.Exclamation, "Ошибка авторизации")
+            MsgBox("Ошибка авторизации на устройстве: " & vbCrLf & """" & GetErrComment(i_result) & """", MsgBoxStyle.Exclamation, "Ошибка авторизации")
             UpdateFW = i_result
             Exit Function
         End If
@@ -834,7 +834,7 @@ Partial Public Class Form1
         Dim i_warn As Boolean = False
 
         If i_result <> 1 Then
-            MsgBox(("Ошибка авторизации на устройстве:" & vbCrLf & """") + GetErrComment(i_result) + """"c, MsgBoxStyle.Exclamation, "Ошибка авторизации")
+            MsgBox("Ошибка авторизации на устройстве:" & vbCrLf & """" & GetErrComment(i_result) & """", MsgBoxStyle.Exclamation, "Ошибка авторизации")
             PrintPrompt()
             Exit Sub
         End If
