@@ -39,7 +39,7 @@ Partial Public Class Form1
         Dim data As String
     End Structure
 
-    'Является     обязательной     для     конструктора     форм  
+    'Является обязательной для конструктора форм
     Private components As System.ComponentModel.IContainer
 
     Private Declare Function HideCaret Lib "user32" (ByVal wHandle As Integer) As Integer
@@ -915,7 +915,7 @@ Partial Public Class Form1
     End Sub
 #End Region
 
-    'Форма     переопределяет     dispose     для     очистки     списка     компонентов.
+    'Форма переопределяет dispose для очистки списка компонентов.
     <System.Diagnostics.DebuggerNonUserCode()>
     Protected Overrides Sub Dispose(ByVal disposing As Boolean)
         Try
